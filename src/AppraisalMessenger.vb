@@ -429,7 +429,7 @@ Public Class AppraisalMessenger
                 sDealerSalesContact6 = dtr("dsalescontact6").ToString.Trim
 
                 'now for equipment
-                str_equip = ProcessEquip(str_Transid, str_FailureMsg, bspanish, pcDealerCode, str_year, str_bbgroup)
+                str_equip = ProcessEquip(str_Transid, str_FailureMsg, bspanish, pcDealerCode, sTradeYear, str_bbgroup)
                 ' A non-empty failure message aborts through Err.Raise, which lands in the Catch
                 ' below and is logged.
                 If str_FailureMsg <> "" Then
