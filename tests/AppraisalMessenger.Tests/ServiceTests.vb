@@ -131,4 +131,150 @@ Public Class ServiceTests
         Assert.StartsWith("fnc_GenerateAppraisals() Transid: " & noFields & " ", entry.Message)
     End Sub
 
+    <Fact>
+    Public Sub KickedOutTradeIsDealerProvidedAndUnpricedTradeIsNotPriced()
+        AddDealer("7000001")
+        Dim kicked = Id("K"), unpriced = Id("N")
+        AddTrade(kicked, "7000001", "kickout2", "2")
+        AddTrade(unpriced, "7000001", "price", 0D)
+
+        service.sub_ProcessAppraisals()
+
+        Dim body = Me.Body(kicked)
+        Assert.Contains("<p>Value Dealer Provided -   until N/A;", body)
+        Assert.Contains("<p>Take this report with you when you visit the dealership. Ask to speak with the Internet Sales Manager</p>", body)
+        Assert.DoesNotContain("Internet Department", body)
+        body = Me.Body(unpriced)
+        Assert.Contains("<p>Value Not Priced -   until N/A;", body)
+        Assert.Contains("Internet Department of Sunshine Motors", body)
+    End Sub
+
+    <Fact>
+    Public Sub SpanishLeadTakesTheSpanishProfileAndTexts()
+        AddDealer("7000001")
+        Dim spanish = Id("S")
+        AddTrade(spanish, "7000001", "spanish", True, "price", 0D)
+        Servers.Insert("spanishprofiles", "dealercode", "7000001", "appraisalfromaddress", "citas@dealer.example",
+                       "appraisalsubject", "Su tasacion")
+        Servers.Insert("standardoptions", "year", "2019", "bbgroup", "SEDAN", "name", "Aire")
+        Servers.Insert("condreports", "transid", spanish, "spanish", False, "area", "Body", "part", "Hood", "description", "Dent")
+        Servers.Insert("condreports", "transid", spanish, "spanish", True, "area", "Carrocería", "part", "Capó", "description", "Abollado")
+
+        service.sub_ProcessAppraisals()
+
+        Dim mail = Assert.Single(Servers.MailsFor(spanish))
+        Assert.Equal("citas@dealer.example", mail.Header("From"))
+        Assert.Equal("Su tasacion [" & spanish & "]", mail.Header("Subject"))
+        Assert.Contains("<p>Value Precio no disponible -   until N/A;", mail.Body)
+        Assert.Contains("<p>Ninguna &nbsp;&nbsp;&nbsp;&nbsp;&nbsp;(Variación de las opciones estándares)</p>", mail.Body)
+        Assert.Contains("<b>Carrocería&nbsp;</b></font></TD><TD><font face=""Arial Narrow"" size=2>Capó:<b>Abollado</b>,&nbsp;", mail.Body)
+        Assert.DoesNotContain("Hood", mail.Body)
+    End Sub
+
+    <Fact>
+    Public Sub AppointmentReplacesTheClosingSentencesAndFillsTheDealersBlock()
+        AddDealer("7000001")
+        Dim booked = Id("P")
+        AddTrade(booked, "7000001")
+        Servers.Insert("appointments", "transid", booked, "selecteddate", New DateTime(2027, 1, 15, 10, 30, 0))
+        Servers.Insert("appointmentcontrols", "dealercode", "7000001", "languageid", 1, "caption", "<div>See you {#APPOINTMENTINFO#}</div>")
+
+        service.sub_ProcessAppraisals()
+
+        Dim mail = Assert.Single(Servers.MailsFor(booked))
+        Assert.Equal("Vehicle Appraisal Appointment Confirmation. [" & booked & "]", mail.Header("Subject"))
+        Assert.Contains("<p> The dealership will contact you to confirm your appointment</p>", mail.Body)
+        Assert.Contains("<p>   for Friday, January 15, 2027  at 10:30:00 AM</p><div>See you Friday, January 15, 2027  at 10:30:00 AM</div>", mail.Body)
+    End Sub
+
+    <Fact>
+    Public Sub BlackGoldDealerTakesItsTemplateFromThePageControls()
+        AddDealer("7000002", "blackgold", 1, "dealerid", "BG7")
+        Servers.Insert("pageuicontrols", "dealerid", "BG7", "page", "APPRAISAL", "languageid", 1, "seq", 1, "caption", "<p>BlackGold {#LCDEALERNAME#}</p>")
+        Servers.Insert("pageuicontrols", "dealerid", "BG7", "page", "APPRAISAL", "languageid", 1, "seq", 2, "caption", "<p>{#LCTRANSID#}</p>")
+        Servers.Insert("pageuicontrols", "dealerid", "BG7", "page", "APPRAISAL", "languageid", 2, "seq", 1, "caption", "<p>Spanish</p>")
+        Dim trade = Id("G")
+        AddTrade(trade, "7000002")
+
+        service.sub_ProcessAppraisals()
+
+        Assert.Equal("<p>BlackGold Sunshine Motors</p><p>" & trade & "</p>", Body(trade).Trim())
+    End Sub
+
+    <Fact>
+    Public Sub ListedGmDealerWaitsUntilTheTradeIsOldEnough()
+        AddDealer("3045001")
+        Dim trade = Id("W")
+        AddTrade(trade, "3045001", "createddate", Date.Now.AddMinutes(-5))
+
+        service.sub_ProcessAppraisals()
+        Assert.Empty(Servers.MailsFor(trade))
+        Assert.Equal(0, Column(trade, "appraisalsent"))
+
+        Servers.Db("UPDATE trades SET createddate = @p0 WHERE transid = @p1", Date.Now.AddMinutes(-20), trade)
+        service.sub_ProcessAppraisals()
+        Assert.Single(Servers.MailsFor(trade))
+    End Sub
+
+    Private Shared Function Decrypted(body As String, name As String) As String
+        Dim s = Servers.Settings
+        Dim value = Text.RegularExpressions.Regex.Match(body, name & "=([^&""]+)").Groups(1).Value
+        Return Utility.Decrypt(value.Replace("MINUS", "+"), s.PassPhrase, s.SaltValue, s.HashAlgorithm, CInt(s.PasswordIterations), s.InitVector, CInt(s.KeySize))
+    End Function
+
+    <Fact>
+    Public Sub OfferFromTheOfferServiceFillsThePromotionWithEncryptedIds()
+        AddDealer("1200001")
+        AddDealer("9851000")
+        Dim direct = Id("O"), viaOriginal = Id("Q"), otherMake = Id("R")
+        AddTrade(direct, "1200001")
+        AddTrade(viaOriginal, "9851000", "origdealercode", "1200001")
+        AddTrade(otherMake, "1200001", "newmake", "HONDA")
+
+        service.sub_ProcessAppraisals()
+
+        For Each trade In {direct, viaOriginal}
+            Dim body = Me.Body(trade)
+            Assert.Contains("<div><p>Trade-in bonus at dealer ", body)
+            Assert.DoesNotContain("{", body)
+            Assert.Contains("server=1&amp;", body)
+            Assert.Equal(trade, Decrypted(body, "lead"))
+            Assert.Equal(Servers.Db("SELECT dealercode FROM trades WHERE transid = @p0", trade), Decrypted(body, "dealer"))
+            Assert.Equal("1200001", Decrypted(body, "code"))
+            Assert.Equal(1, Column(trade, "promoted"))
+        Next
+        Assert.Contains("<div></div>", Body(otherMake))
+        Assert.Equal(0, Column(otherMake, "promoted"))
+    End Sub
+
+    <Fact>
+    Public Sub WithoutAnOfferTheOemOrFirstMatchingDealerPromotionIsUsed()
+        AddDealer("3045100")
+        AddDealer("4001000")
+        AddDealer("910123")
+        Dim gm = Id("M"), oem = Id("U"), ford = Id("F")
+        AddTrade(gm, "3045100")
+        AddTrade(oem, "4001000")
+        AddTrade(ford, "910123")
+        Servers.Insert("oempromos", "oem", "3045", "gm", True, "promohtml", "<b>GM bonus</b>")
+        Servers.Insert("oempromos", "oem", "3045", "gm", False, "promohtml", "<b>not GM</b>")
+        Servers.Insert("oempromos", "oem", "4001", "gm", False, "promohtml", "<b>OEM bonus</b>")
+        Servers.Insert("dealerpromos", "promoid", 1, "dealercode", "910123", "TradeinMake", "HONDA", "promohtml", "<p>Honda promo</p>")
+        Servers.Insert("dealerpromos", "promoid", 2, "dealercode", "910123", "TradeinYear", "2018,2019", "NewMake", "ford",
+                       "promohtml", "<p>{#PROMO_SECTION_1#}{#PROMO_SECTION_2#}<a href='{#URL1#}'>a</a><a href='{#URL2#}'>b</a></p>", "DynamicURLs", 2)
+        Servers.Insert("dealerpromos", "promoid", 3, "dealercode", "910123", "promohtml", "<p>later promo</p>")
+        Servers.Insert("promosections", "promoid", 2, "seq", 2, "sectionhtml", "<i>two</i>")
+        Servers.Insert("promosections", "promoid", 2, "seq", 1, "sectionhtml", "<i>one</i>")
+        Servers.Insert("modelurls", "brand", "FORD", "model", "F-150", "URL1", "http://ford.example/f150", "URL2", "http://ford.example/f150/offers")
+
+        service.sub_ProcessAppraisals()
+
+        Assert.Contains("<div><b>GM bonus</b></div>", Body(gm))
+        Assert.Contains("<div><b>OEM bonus</b></div>", Body(oem))
+        Assert.Contains("<div><p><i>one</i><i>two</i><a href='http://ford.example/f150'>a</a><a href='http://ford.example/f150/offers'>b</a></p></div>", Body(ford))
+        For Each trade In {gm, oem, ford}
+            Assert.Equal(1, Column(trade, "promoted"))
+        Next
+    End Sub
+
 End Class
