@@ -18,9 +18,10 @@ Public Module Servers
     ''' values of this process's own config file (src/app.config) are handed to My.Settings here.
     ''' </summary>
     Sub New()
-        Dim section = CType(Configuration.ConfigurationManager.GetSection("applicationSettings/AppraisalMessenger.My.MySettings"), Configuration.ClientSettingsSection)
-        For Each setting As Configuration.SettingElement In section.Settings
-            Settings(setting.Name) = setting.Value.ValueXml.InnerText
+        Dim config As New Xml.XmlDocument()
+        config.Load(AppDomain.CurrentDomain.SetupInformation.ConfigurationFile)
+        For Each setting As Xml.XmlElement In config.SelectNodes("/configuration/applicationSettings/*/setting")
+            Settings(setting.GetAttribute("name")) = setting.SelectSingleNode("value").InnerText
         Next
     End Sub
 
