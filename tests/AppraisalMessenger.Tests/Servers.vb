@@ -101,24 +101,10 @@ Public Module Servers
             Dim split = text.IndexOf(vbLf & vbLf)
             Headers = Regex.Replace(text.Substring(0, split), "\n[ \t]+", " ")
             Body = text.Substring(split + 2)
-            Select Case Header("Content-Transfer-Encoding").ToLower()
-                Case "base64"
-                    Body = System.Text.Encoding.UTF8.GetString(Convert.FromBase64String(Body))
-                Case "quoted-printable"
-                    Dim raw = Regex.Replace(Body, "=\n", "")
-                    Dim bytes As New List(Of Byte)
-                    Dim i = 0
-                    While i < raw.Length
-                        If raw(i) = "="c AndAlso i + 2 < raw.Length Then
-                            bytes.Add(Convert.ToByte(raw.Substring(i + 1, 2), 16))
-                            i += 3
-                        Else
-                            bytes.AddRange(System.Text.Encoding.UTF8.GetBytes(raw(i)))
-                            i += 1
-                        End If
-                    End While
-                    Body = System.Text.Encoding.UTF8.GetString(bytes.ToArray())
-            End Select
+            ' Mono sends a body in 7 bits as it is, and any other in base64.
+            If Header("Content-Transfer-Encoding").ToLower() = "base64" Then
+                Body = System.Text.Encoding.UTF8.GetString(Convert.FromBase64String(Body))
+            End If
         End Sub
 
         Public Function Header(name As String) As String
