@@ -225,10 +225,11 @@ Public Class ServiceTests
     <Fact>
     Public Sub OfferFromTheOfferServiceFillsThePromotionWithEncryptedIds()
         AddDealer("1200001")
-        AddDealer("9851000")
+        AddDealer("9851003")
         Dim direct = Id("O"), viaOriginal = Id("Q"), otherMake = Id("R")
         AddTrade(direct, "1200001")
-        AddTrade(viaOriginal, "9851000", "origdealercode", "1200001")
+        ' The encrypted form of 9851003 holds a "+".
+        AddTrade(viaOriginal, "9851003", "origdealercode", "1200001")
         AddTrade(otherMake, "1200001", "newmake", "HONDA")
 
         service.sub_ProcessAppraisals()
@@ -237,12 +238,15 @@ Public Class ServiceTests
             Dim body = Me.Body(trade)
             Assert.Contains("<div><p>Trade-in bonus at dealer ", body)
             Assert.DoesNotContain("{", body)
+            Assert.DoesNotContain("1200001", body)
+            Assert.DoesNotContain("+", body)
             Assert.Contains("server=1&amp;", body)
             Assert.Equal(trade, Decrypted(body, "lead"))
             Assert.Equal(Servers.Db("SELECT dealercode FROM trades WHERE transid = @p0", trade), Decrypted(body, "dealer"))
             Assert.Equal("1200001", Decrypted(body, "code"))
             Assert.Equal(1, Column(trade, "promoted"))
         Next
+        Assert.Contains("MINUS", Body(viaOriginal))
         Assert.Contains("<div></div>", Body(otherMake))
         Assert.Equal(0, Column(otherMake, "promoted"))
     End Sub
