@@ -42,11 +42,11 @@ Module Program
         End Using
         Dim action = If(context.Request.Headers("SOAPAction"), "").Trim(""""c)
         Dim result As XElement
-        Select Case action.Substring(action.LastIndexOf("/"c) + 1)
+        Dim name = action.Substring(action.LastIndexOf("/"c) + 1)
+        Select Case name
             Case "GetOffer"
                 result = New XElement(OfferNamespace + "GetOfferResult", FindOffer(request))
             Case "GetADFPDF", "DealerWebService"
-                Dim name = action.Substring(action.LastIndexOf("/"c) + 1)
                 result = New XElement(PdfNamespace + (name & "Response"),
                                       New XElement(PdfNamespace + (name & "Result"), DocumentAddress(context, request)))
             Case Else
