@@ -65,9 +65,8 @@ Public Class ServiceTests
         Dim valid = Id("A"), invalid = Id("B")
         AddTrade(valid, "7000001")
         AddTrade(invalid, "7000001", "invalidstatus", 1)
-        For Each item In {"Air Conditioning", "Power Windows"}
-            Servers.Insert("tradeequipment", "transid", valid, "seq", 1, "name", item)
-        Next
+        Servers.Insert("tradeequipment", "transid", valid, "seq", 1, "name", "Air Conditioning")
+        Servers.Insert("tradeequipment", "transid", valid, "seq", 2, "name", "Power Windows")
         Servers.Insert("standardoptions", "year", "2019", "bbgroup", "SEDAN", "name", "Air Conditioning")
         Servers.Insert("condreports", "transid", valid, "seq", 1, "area", "Body", "part", "Hood", "description", "Dent")
         Servers.Insert("condreports", "transid", valid, "seq", 2, "area", "Body", "part", "Door", "description", "Scratch")
