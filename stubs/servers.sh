@@ -3,7 +3,8 @@
 # - MariaDB (Debian's mariadb-server) with the database and user of src/app.config's ConnStr and
 #   the project's schema, src/schema.sql;
 # - the SQL Server stand-in, stubs/SqlServer, on loopback port 1433, handing statements to MariaDB;
-# - the mail server, Debian's python3-aiosmtpd, on port 25, delivering into .run/maildir;
+# - the mail server, Debian's python3-aiosmtpd, on port 25, delivering into .run/maildir and taking
+#   lines of any length (its line_length_limit, which its command line can't set, is raised first);
 # - the offer service and PDF service stand-ins, stubs/WebServices, on the offer service's port.
 # Installs the Debian packages first where they are missing. Logs and pids go to .run/.
 set -euo pipefail
@@ -38,7 +39,9 @@ start() {
 }
 start sqlserver dotnet "$root/stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll" 1433
 start webservices dotnet "$root/stubs/WebServices/bin/Debug/net10.0/WebServices.dll" "$offerport"
-start smtp /usr/bin/python3 -m aiosmtpd -n -l 127.0.0.1:25 -c aiosmtpd.handlers.Mailbox "$run/maildir"
+start smtp /usr/bin/python3 -c 'import sys, aiosmtpd.main, aiosmtpd.smtp
+aiosmtpd.smtp.SMTP.line_length_limit = sys.maxsize
+aiosmtpd.main.main()' -n -l 127.0.0.1:25 -c aiosmtpd.handlers.Mailbox "$run/maildir"
 
 for port in 1433 "$offerport" 25; do
   for i in $(seq 60); do

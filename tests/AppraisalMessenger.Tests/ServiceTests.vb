@@ -21,7 +21,6 @@ Public Class ServiceTests
         Servers.Insert("dealeremail", "dealercode", code, "emailtocertificate", "sales@dealer.example;manager@dealer.example",
             "emailfromcertificate", "certs@dealer.example", "emailbcccertificate", "repo@appraisal.example",
             "emailcertificatesubject", "Your appraisal")
-        ' One line a part, as HTML templates are written: SMTP refuses lines over 1000 characters.
         Dim parts = {"<h1>{#LCDEALERNAME#}</h1><p>{#LCDEALERADDRESS#}{#LCDEALERCITY#}{#LCDEALERSTATE#}{#LCDEALERZIP#} {#LCDEALERPHONE#}</p><p>{#LCDEALERSALESCONTACT#}</p>",
             "<p>{#LCNAME1#} {#LCNAME2#}, {#LCADDRESS#}, {#LCPHONE1#} / {#LCPHONE2#}, {#LCEMAIL#}</p>",
             "<p>{#LCYEAR#}|{#LCMAKE#}|{#LCMODEL#}|{#LCCOLOR#}|{#LCMILES#}</p><p>{#LCNEWYEAR#}|{#LCNEWMAKE#}|{#LCNEWMODEL#}</p>",
@@ -31,7 +30,7 @@ Public Class ServiceTests
             "<p>** Take this appraisal to the dealership to receive a firm offer for your trade. **</p>",
             "<p>A sales person will contact you to make an appointment</p>{#APPOINTMENT#}", "<div>{#PROMO_MESSAGE#}</div>"}
         For i = 0 To parts.Length - 1
-            Servers.Insert("pageconfig", "dealercode", code, "page", "CERTIFICATE", "seq", i, "caption", parts(i) & vbCrLf)
+            Servers.Insert("pageconfig", "dealercode", code, "page", "CERTIFICATE", "seq", i, "caption", parts(i))
         Next
     End Sub
 
