@@ -22,7 +22,8 @@ Public Class AppraisalMessenger
 
         Catch ex As Exception
 
-
+            ' The service must not run without its timer and log.
+            Throw
         End Try
 
     End Sub
@@ -331,6 +332,8 @@ Public Class AppraisalMessenger
 
         Dim ds As New DataSet
 
+        Dim msg As System.Net.Mail.MailMessage = Nothing
+        Dim client As System.Net.Mail.SmtpClient = Nothing
 
         Try
 
@@ -435,14 +438,14 @@ Public Class AppraisalMessenger
                 If str_FailureMsg <> "" Then
 
 
-                    Err.Raise(101, "fnc_GenerateAppraisal/ProcessEquip Transid: " & str_Transid & str_FailureMsg)
+                    Err.Raise(101, , "fnc_GenerateAppraisal/ProcessEquip Transid: " & str_Transid & str_FailureMsg)
                 End If
 
                 str_condrep = ProcessCondRep(str_Transid, str_FailureMsg, bspanish)
                 If str_FailureMsg <> "" Then
 
 
-                    Err.Raise(101, "fnc_GenerateAppraisal/ProcessEquip Transid: " & str_Transid & str_FailureMsg)
+                    Err.Raise(101, , "fnc_GenerateAppraisal/ProcessEquip Transid: " & str_Transid & str_FailureMsg)
                 End If
 
                 ' EmptySqlDate marks a date that was never set. It is shown as "N/A". A null
@@ -797,12 +800,14 @@ Public Class AppraisalMessenger
                         Dim promoEndDate As String = IIf(IsDBNull(dtr1("promodateto")), "12/31/2050", dtr1("promodateto"))
                         Dim dynamicURLs As String = IIf(IsDBNull(dtr1("DynamicURLs")), "", dtr1("DynamicURLs"))
 
-                        ' A promo filter that is empty matches anything. Otherwise the record's
+                        ' Only an active promo whose date range holds today applies, its last day
+                        ' included. A promo filter that is empty matches anything. Otherwise the record's
                         ' value must appear inside the filter text, case-insensitively. A filter
                         ' of "2019,2020" therefore matches trade year "2020". An empty record
                         ' value also matches any filter, because InStr with an empty search string
                         ' returns 1.
-                        If (tradeyear = "" Or InStr(tradeyear.ToUpper, sTradeYear.ToUpper) <> 0) And
+                        If bActive And CDate(promoStartDate) <= Now And Today <= CDate(promoEndDate) And
+                                (tradeyear = "" Or InStr(tradeyear.ToUpper, sTradeYear.ToUpper) <> 0) And
                                 (trademake = "" Or InStr(trademake.ToUpper, sTradeMake.ToUpper) <> 0) And
                                 (trademodel = "" Or InStr(trademodel.ToUpper, sTradeModel.ToUpper) <> 0) And
                                 (newyear = "" Or InStr(newyear.ToUpper, sNewYear.ToUpper) <> 0) And
@@ -874,7 +879,7 @@ Public Class AppraisalMessenger
             If ds.Tables(0).Rows.Count < 1 Then
 
                 ' With no rows, the appraisal fails here and nothing is sent.
-                Err.Raise(103, "fnc_GenerateAppraisal() Transid: " & str_Transid & " Unable to read EMAILTO fields")
+                Err.Raise(103, , "fnc_GenerateAppraisal() Transid: " & str_Transid & " Unable to read EMAILTO fields")
             End If
 
             Dim sEmailTo As String = ""
@@ -913,10 +918,10 @@ Public Class AppraisalMessenger
             End If
 
             'Create a new instance of the MailMessage object
-            Dim msg As New System.Net.Mail.MailMessage()
+            msg = New System.Net.Mail.MailMessage()
 
             'Create a new instance of the SmtpClient object
-            Dim client As New System.Net.Mail.SmtpClient
+            client = New System.Net.Mail.SmtpClient
 
             'Add the recipient's email address
             msg.To.Add(sEmailTo.Replace(";", ","))
@@ -970,6 +975,8 @@ Public Class AppraisalMessenger
 
         Finally
             oConn = Nothing
+            If msg IsNot Nothing Then msg.Dispose()
+            If client IsNot Nothing Then client.Dispose()
         End Try
 
 

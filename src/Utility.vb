@@ -101,7 +101,7 @@ Module Utility
 			pcOptionsList &= Trim(roOptionsRow.Item("name").ToString) & "," & (GetSpaces(1))
 		Next roOptionsRow
 		If Len(pcOptionsList) > 0 Then
-			pcOptionsList = Left(pcOptionsList, Len(pcOptionsList) - 1)
+			pcOptionsList = Left(pcOptionsList, Len(pcOptionsList) - Len("," & GetSpaces(1)))
 		End If
 		Try
 
@@ -262,6 +262,7 @@ Module Utility
 
 
 		Catch ex As Exception
+			lnReturnValue = ""
 		Finally
 			srdLinksInfo = Nothing
 			rowLocal = Nothing

@@ -654,7 +654,7 @@ Namespace wsJALNEVIA
         Public Event GetADFPDFCompleted As GetADFPDFCompletedEventHandler
         
         '''<remarks/>
-        Public Event DealerWebServiceCompleted As System.ComponentModel.AsyncCompletedEventHandler
+        Public Event DealerWebServiceCompleted As GetADFPDFCompletedEventHandler
         
         '''<remarks/>
         <System.Web.Services.Protocols.SoapHeaderAttribute("AppraisalWebServiceHeader"),  _
@@ -710,15 +710,12 @@ Namespace wsJALNEVIA
             If (Me.DealerWebServiceOperationCompleted Is Nothing) Then
                 Me.DealerWebServiceOperationCompleted = AddressOf Me.OnDealerWebServiceOperationCompleted
             End If
-            ' Only Error, Cancelled and UserState reach subscribers. The string the service
-            ' returns is not exposed on this async path, so use the synchronous call when the
-            ' result is needed.
             Me.InvokeAsync("DealerWebService", New Object() {destinationCode, transactionid, DestinationFormat, PlayTraffic, URLType, OEM, RebuildPDF}, Me.DealerWebServiceOperationCompleted, userState)
         End Sub
         
         Private Sub OnDealerWebServiceOperationCompleted(ByVal arg As Object)
             Dim invokeArgs As System.Web.Services.Protocols.InvokeCompletedEventArgs = CType(arg,System.Web.Services.Protocols.InvokeCompletedEventArgs)
-            RaiseEvent DealerWebServiceCompleted(Me, New System.ComponentModel.AsyncCompletedEventArgs(invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState))
+            RaiseEvent DealerWebServiceCompleted(Me, New GetADFPDFCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState))
         End Sub
         
         '''<remarks/>

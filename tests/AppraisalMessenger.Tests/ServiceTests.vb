@@ -88,7 +88,7 @@ Public Class ServiceTests
                           "<p>Ana Lopez, 12 Palm St &amp; 3rd, (555) 123-4567 Ext.12 / (555) 765-4321, ana@example.com</p>",
                           "<p>2019" & spaces & "|Toyota" & spaces & "|Camry" & spaces & "|SILVER" & spaces & "|45000</p><p>2024" & spaces & "|FORD" & spaces & "|F-150" & spaces & "</p>",
                           "<p>Value $12,346 - $13,999 until January 31, 2027; created " & Created.ToString("MMMM dd, yyyy") & "; " & valid & "</p>",
-                          "<p>Air Conditioning,&nbsp;Power Windows,&nbsp&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;(Variance from standard options)</p>",
+                          "<p>Air Conditioning,&nbsp;Power Windows&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;(Variance from standard options)</p>",
                           "<b>Body&nbsp;</b></font></TD><TD><font face=""Arial Narrow"" size=2>Hood:<b>Dent</b>,&nbsp;Door:<b>Scratch</b>,&nbsp;</font></TD></TR>",
                           "<b>Tires&nbsp;</b></font></TD><TD><font face=""Arial Narrow"" size=2>Front:<b>Worn</b>,&nbsp;</font></TD></TR></table>",
                           "<a href='http://dealer.example/inventory'>Inventory</a><a href='http://dealer.example/credit'>Credit</a>",
@@ -124,9 +124,7 @@ Public Class ServiceTests
         Assert.Equal(0, Column(noRecord, "appraisalsent"))
         Dim entry = Servers.LogEntries().Last()
         Assert.Equal(EventLogEntryType.Error, entry.EntryType)
-        ' Err.Raise is given the text "Unable to read EMAILTO fields" as the error's source, not its
-        ' description, so the entry carries the standard description.
-        Assert.StartsWith("fnc_GenerateAppraisals() Transid: " & noFields & " ", entry.Message)
+        Assert.Equal("fnc_GenerateAppraisals() Transid: " & noFields & " fnc_GenerateAppraisal() Transid: " & noFields & " Unable to read EMAILTO fields", entry.Message)
     End Sub
 
     <Fact>
@@ -262,11 +260,16 @@ Public Class ServiceTests
         Servers.Insert("oempromos", "oem", "3045", "gm", False, "promohtml", "<b>not GM</b>")
         Servers.Insert("oempromos", "oem", "4001", "gm", False, "promohtml", "<b>OEM bonus</b>")
         Servers.Insert("dealerpromos", "promoid", 1, "dealercode", "910123", "TradeinMake", "HONDA", "promohtml", "<p>Honda promo</p>")
-        Servers.Insert("dealerpromos", "promoid", 2, "dealercode", "910123", "TradeinYear", "2018,2019", "NewMake", "ford",
+        ' An inactive promo, one that has ended and one that has not begun are passed over.
+        Servers.Insert("dealerpromos", "promoid", 2, "dealercode", "910123", "active", False, "promohtml", "<p>inactive promo</p>")
+        Servers.Insert("dealerpromos", "promoid", 3, "dealercode", "910123", "promodateto", Date.Today.AddDays(-1), "promohtml", "<p>ended promo</p>")
+        Servers.Insert("dealerpromos", "promoid", 4, "dealercode", "910123", "promodatefrom", Date.Today.AddDays(1), "promohtml", "<p>coming promo</p>")
+        Servers.Insert("dealerpromos", "promoid", 5, "dealercode", "910123", "TradeinYear", "2018,2019", "NewMake", "ford",
+                       "promodatefrom", Date.Today, "promodateto", Date.Today,
                        "promohtml", "<p>{#PROMO_SECTION_1#}{#PROMO_SECTION_2#}<a href='{#URL1#}'>a</a><a href='{#URL2#}'>b</a></p>", "DynamicURLs", 2)
-        Servers.Insert("dealerpromos", "promoid", 3, "dealercode", "910123", "promohtml", "<p>later promo</p>")
-        Servers.Insert("promosections", "promoid", 2, "seq", 2, "sectionhtml", "<i>two</i>")
-        Servers.Insert("promosections", "promoid", 2, "seq", 1, "sectionhtml", "<i>one</i>")
+        Servers.Insert("dealerpromos", "promoid", 6, "dealercode", "910123", "promohtml", "<p>later promo</p>")
+        Servers.Insert("promosections", "promoid", 5, "seq", 2, "sectionhtml", "<i>two</i>")
+        Servers.Insert("promosections", "promoid", 5, "seq", 1, "sectionhtml", "<i>one</i>")
         Servers.Insert("modelurls", "brand", "FORD", "model", "F-150", "URL1", "http://ford.example/f150", "URL2", "http://ford.example/f150/offers")
 
         service.sub_ProcessAppraisals()
