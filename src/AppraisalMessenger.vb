@@ -1,7 +1,7 @@
 Imports System.Data.SqlTypes
 Imports System.Data.SqlClient
 Imports System.Configuration
-Imports Library
+Imports AppraisalMessenger.Library
 Imports System.Threading
 Imports System.ComponentModel
 Imports System.Diagnostics
