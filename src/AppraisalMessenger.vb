@@ -152,11 +152,11 @@ Public Class AppraisalMessenger
         Dim oConn As New _Sql
         Dim ds As New DataSet
         Dim DealerID As String = ""
-        Dim DealerType As String = ""
+        Dim OrigDealerCode As String = ""
         Dim Transid As String = ""
         Dim str_ErrMsg As String = ""
         Dim str_Success As String = ""
-        Dim lastrundate As Date
+        Dim createddate As Date
         Dim checkemail As String = ""
         Dim sqlstr As String
         Dim invstatus As Integer
@@ -175,28 +175,28 @@ Public Class AppraisalMessenger
                 str_ErrMsg = ""
 
                 DealerID = dtr("dealercode").ToString.Trim
-                DealerType = dtr("origdealercode").ToString.Trim
+                OrigDealerCode = dtr("origdealercode").ToString.Trim
                 Transid = dtr("Transid").ToString.Trim
-                lastrundate = dtr("createddate")
+                createddate = dtr("createddate")
                 checkemail = dtr("checkemail").ToString.Trim
                 invstatus = CInt(dtr("invalidstatus"))
 
 
                 ' InStr does a substring test, so a code is treated as listed when it appears
-                ' anywhere in GMDealerSelection. An empty DealerType also counts as listed, since
+                ' anywhere in GMDealerSelection. An empty OrigDealerCode also counts as listed, since
                 ' InStr returns 1 for an empty search string.
-                If InStr(My.Settings.GMDealerSelection, DealerType) <> 0 Then
+                If InStr(My.Settings.GMDealerSelection, OrigDealerCode) <> 0 Then
 
                     ' Listed dealers are only processed once more than
                     ' GMDealerSelectionTimeMinutes have passed since createddate. With a setting
                     ' of 15, a row created 10 minutes ago is skipped: sresults stays False and no
                     ' status or flag is changed.
-                    If DateDiff(DateInterval.Minute, CDate(lastrundate), Now) > CInt(My.Settings.GMDealerSelectionTimeMinutes) Then
-                        sresults = fnc_GenerateAppraisal(DealerID, Transid, DealerType)
+                    If DateDiff(DateInterval.Minute, CDate(createddate), Now) > CInt(My.Settings.GMDealerSelectionTimeMinutes) Then
+                        sresults = fnc_GenerateAppraisal(DealerID, Transid, OrigDealerCode)
                     End If
 
                 Else
-                    sresults = fnc_GenerateAppraisal(DealerID, Transid, DealerType)
+                    sresults = fnc_GenerateAppraisal(DealerID, Transid, OrigDealerCode)
                 End If
 
                 ' The lead status is updated only when the certificate was sent and invalidstatus
@@ -272,7 +272,7 @@ Public Class AppraisalMessenger
         Dim spname2 As String = ""
         Dim spphone1 As String = ""
         Dim spphone2 As String = ""
-        Dim sPhone As String = ""
+        Dim sAddress As String = ""
         Dim sEmail As String = ""
         Dim cartype As String = ""
         Dim mailsent As Boolean = False
@@ -361,8 +361,7 @@ Public Class AppraisalMessenger
                 str_price = Format(CDbl(dtr("price").ToString.Trim), "$###,##0")
                 spname1 = dtr("name").ToString.Trim
                 spname2 = dtr("lastname").ToString.Trim
-                ' sPhone holds the street address column and fills {#LCADDRESS#}.
-                sPhone = dtr("staddress").ToString.Trim
+                sAddress = dtr("staddress").ToString.Trim
                 spphone1 = FormatPhone(dtr("phone").ToString.Trim)
                 ' The extension is added only when a formatted phone number exists.
                 If Trim(dtr("phoneext").ToString) <> "" And spphone1 <> "" Then
@@ -474,10 +473,10 @@ Public Class AppraisalMessenger
             ' These values only replace the sender and subject later, and only when they are
             ' non-empty.
             If bspanish Then
-                Dim spanishloadCMDTdt As New DataSet
+                Dim spanishProfile As New DataSet
                 strSQL = "stp_appr_ReadSpanishProfile " & fnc_SqlQuote(str_Transid)
-                spanishloadCMDTdt = oConn.ReturnDataset(strSQL, ReadConnStr, 2 * 60)
-                For Each dr As DataRow In spanishloadCMDTdt.Tables(0).Rows
+                spanishProfile = oConn.ReturnDataset(strSQL, ReadConnStr, 2 * 60)
+                For Each dr As DataRow In spanishProfile.Tables(0).Rows
                     sSalesLeadFromAddress = dr("leadfromaddress").ToString.Trim
                     sSalesLeadSubject = dr("leadsubject").ToString.Trim
                     sSalesLeadAssignFromAddress = dr("appraisalfromaddress").ToString.Trim
@@ -628,7 +627,7 @@ Public Class AppraisalMessenger
             str_body = Replace(str_body, "{#LCNAME2#}", HtmlText(spname2))
 
 
-            str_body = Replace(str_body, "{#LCADDRESS#}", HtmlText(sPhone))
+            str_body = Replace(str_body, "{#LCADDRESS#}", HtmlText(sAddress))
 
 
             str_body = Replace(str_body, "{#LCPHONE1#}", HtmlText(spphone1))
