@@ -15,16 +15,7 @@ Public Class AppraisalMessenger
         MyBase.New()
 
         ' This call is required by the Component Designer.
-        Try
-
-            InitializeComponent()
-
-
-        Catch ex As Exception
-
-            ' The service must not run without its timer and log.
-            Throw
-        End Try
+        InitializeComponent()
 
     End Sub
 
@@ -132,7 +123,7 @@ Public Class AppraisalMessenger
         ' Seconds become milliseconds, so 30 gives 30000. Interval must be positive, so a
         ' TimeFrequency of zero or less throws here rather than falling back. Values above 2147483
         ' overflow Integer when multiplied.
-        Timer.Interval = CInt(iTimerSeconds) * 1000
+        Timer.Interval = iTimerSeconds * 1000
         Try
             ' If reading the setting fails, ReadConnStr keeps whatever value it held before.
             ReadConnStr = My.Settings.ConnStr
@@ -191,7 +182,7 @@ Public Class AppraisalMessenger
                     ' GMDealerSelectionTimeMinutes have passed since createddate. With a setting
                     ' of 15, a row created 10 minutes ago is skipped: sresults stays False and no
                     ' status or flag is changed.
-                    If DateDiff(DateInterval.Minute, CDate(createddate), Now) > CInt(My.Settings.GMDealerSelectionTimeMinutes) Then
+                    If DateDiff(DateInterval.Minute, createddate, Now) > CInt(My.Settings.GMDealerSelectionTimeMinutes) Then
                         sresults = fnc_GenerateAppraisal(DealerID, Transid, OrigDealerCode)
                     End If
 
@@ -305,7 +296,6 @@ Public Class AppraisalMessenger
         Dim str_kickout2 As String = ""
         Dim str_bbgroup As String = ""
         Dim ZipCode As String = ""
-        Dim DealerType As String = ""
 
         Dim sTradeYear As String = ""
         Dim sTradeMake As String = ""
@@ -397,7 +387,6 @@ Public Class AppraisalMessenger
                 str_higherprice = Format(CDbl(dtr("higherprice").ToString()), "$###,##0")
 
                 str_certifno = dtr("certifno").ToString.Trim
-                DealerType = dtr("origdealercode").ToString.Trim
 
                 ' Unencoded, unpadded copies used for offer and promo matching, which compare raw
                 ' values.
@@ -532,10 +521,6 @@ Public Class AppraisalMessenger
             str_body = Replace(str_body, "{#LCIMGINTELLIPRICE#}", "http://www.appraisal-images.example/images/Logo_Intelliprice.gif")
 
             str_body = Replace(str_body, "{#LCDEALERNAME#}", sDealerName)
-            If str_kickout2 = "2" Then
-                str_body = Replace(str_body, "*** This estimate is good only at the Internet Department of {#LCDEALERNAME#} ***", "Take this report with you when you visit the dealership. Ask to speak with the Internet Sales Manager")
-
-            End If
 
             ' The separators " - ", ", " and two spaces are added only when an address exists.
             ' That gives, for example, "1 Main St - Town, ST  12345". Without an address, all four
@@ -674,7 +659,6 @@ Public Class AppraisalMessenger
 
             str_body = Replace(str_body, "{#LCSERIES#}", sSeries)
             str_body = Replace(str_body, "{#LCENGINE#}", sEngine)
-            str_body = Replace(str_body, "{#TRANSID#}", str_Transid)
 
             If str_kickout2 = "2" Then
                 str_body = Replace(str_body, "{#LCOFFEREXPIRES#}", "N/A")
@@ -864,7 +848,7 @@ Public Class AppraisalMessenger
                 sSQLPromo = "stp_appr_UpdateTradePromotion " & fnc_SqlQuote(str_Transid)
                 ' The trade is marked as promoted before the mail is sent. This mark stays even if
                 ' sending fails later.
-                Dim resultPromotionMatched As Integer = oConn.ExecuteSql(sSQLPromo, ReadConnStr, Nothing, CommandType.Text, 2 * 60)
+                oConn.ExecuteSql(sSQLPromo, ReadConnStr, Nothing, CommandType.Text, 2 * 60)
             End If
 
             '----------------------------------------------------
@@ -962,9 +946,7 @@ Public Class AppraisalMessenger
             ' The sent flag is written only after Send returns. If sending throws, the record
             ' stays unflagged.
             strSQL = "stp_appr_UpdateAppraisalFlags " & fnc_SqlQuote(str_Transid) & ", 1 "
-            Dim sresult As Short
-
-            sresult = oConn.ExecuteSql(strSQL, ReadConnStr, Nothing, CommandType.Text, 2 * 60)
+            oConn.ExecuteSql(strSQL, ReadConnStr, Nothing, CommandType.Text, 2 * 60)
 
 
             mailsent = True
