@@ -276,14 +276,14 @@ Module Utility
 	''' template.
 	''' </summary>
 	Public Function fnc_getAppointmentInfo(ByVal str_Transid As String, ByVal str_Dealerid As String, ByVal str_DateTime As String, ByVal bSpanishlead As Boolean) As String
-		Dim lnRetuValue As String
+		Dim lnReturnValue As String
 		Dim _SQL As New Library._Sql
 		Dim strSQL As String
 		Dim srdTemplate As DataSet = New DataSet
 		Dim strHTMLtemplate As String
 		Dim strLangId As String
 
-		lnRetuValue = ""
+		lnReturnValue = ""
 
 		' Only DataException is caught here. Other errors, such as a connection failure, propagate
 		' to the caller.
@@ -301,7 +301,7 @@ Module Utility
 			If srdTemplate.Tables(0).Rows.Count > 0 Then
 				strHTMLtemplate = CStr(srdTemplate.Tables(0).Rows(0).Item("caption"))
 				strHTMLtemplate = Replace(strHTMLtemplate, "{#APPOINTMENTINFO#}", str_DateTime)
-				lnRetuValue = strHTMLtemplate
+				lnReturnValue = strHTMLtemplate
 			End If
 
 		Catch ex As DataException
@@ -309,7 +309,7 @@ Module Utility
 			srdTemplate = Nothing
 		End Try
 
-		Return lnRetuValue
+		Return lnReturnValue
 
 	End Function
 	''' <summary>
@@ -424,9 +424,9 @@ Module Utility
 	''' <summary>
 	''' Uses the same code rule as the GM version, and code 3045 is routed to the GM procedure.
 	''' Unlike the GM version, when no row comes back the placeholder stays in the HTML and
-	''' str_PromoInserted keeps its previous value.
+	''' bol_PromoInserted keeps its previous value.
 	''' </summary>
-	Public Sub sub_CheckOEMPromotionalMessages(ByRef strHTMLBody As String, ByVal str_DealerCode As String, ByVal str_TransID As String, ByRef str_PromoInserted As Boolean)
+	Public Sub sub_CheckOEMPromotionalMessages(ByRef strHTMLBody As String, ByVal str_DealerCode As String, ByVal str_TransID As String, ByRef bol_PromoInserted As Boolean)
 		Dim str_PromoMessage As String
 		Dim srd_Messages As New DataSet
 		Dim _SQL As New Library._Sql
@@ -445,14 +445,14 @@ Module Utility
 				str_PromoMessage = CStr(IIf(IsDBNull(srd_Messages.Tables(0).Rows(0).Item("PromoHTML")), "", srd_Messages.Tables(0).Rows(0).Item("PromoHTML")))
 				strHTMLBody = strHTMLBody.Replace("{#PROMO_MESSAGE#}", str_PromoMessage)
 				If str_PromoMessage = "" Then
-					str_PromoInserted = False
+					bol_PromoInserted = False
 				Else
-					str_PromoInserted = True
+					bol_PromoInserted = True
 				End If
 			End If
 		Catch ex As Exception
 			strHTMLBody = strHTMLBody.Replace("{#PROMO_MESSAGE#}", "")
-			str_PromoInserted = False
+			bol_PromoInserted = False
 		Finally
 			_SQL = Nothing
 			srd_Messages = Nothing
@@ -498,8 +498,8 @@ Module Utility
 		Dim _SQL As Library._Sql
 		Dim dteDate As DateTime
 		Dim lcAppt As String
-		Dim lcText1 As String
-		Dim lcText2 As String
+		Dim lcNewText As String
+		Dim lcOldText As String
 
 		strSQL = "stp_etradein_getAppointmentInfo '" & Replace(pcTransid, "'", "''") & "'"
 		_SQL = New Library._Sql
@@ -533,19 +533,19 @@ Module Utility
 				lcAppt = Replace(lcAppt, "November", "Noviembre")
 				lcAppt = Replace(lcAppt, "December", "Diciembre")
 
-				lcText2 = " ** Lleve este estimado a la agencia para recibir una oferta firme por su vehículo ** "
-				lcText1 = " El concesionario lo contactará para confirmar su cita"
+				lcOldText = " ** Lleve este estimado a la agencia para recibir una oferta firme por su vehículo ** "
+				lcNewText = " El concesionario lo contactará para confirmar su cita"
 				' Template sentences are matched by exact text. If the template wording changes,
 				' these replacements silently do nothing.
-				lcHTMLBody = Replace(lcHTMLBody, lcText2, lcText1)
+				lcHTMLBody = Replace(lcHTMLBody, lcOldText, lcNewText)
 
-				lcText2 = "Una persona de ventas le contactará"
-				lcText1 = ""
-				lcHTMLBody = Replace(lcHTMLBody, lcText2, lcText1)
+				lcOldText = "Una persona de ventas le contactará"
+				lcNewText = ""
+				lcHTMLBody = Replace(lcHTMLBody, lcOldText, lcNewText)
 
-				lcText2 = "para hacer una cita de inspección de su vehículo"
-				lcText1 = "para el " & lcAppt
-				lcHTMLBody = Replace(lcHTMLBody, lcText2, lcText1)
+				lcOldText = "para hacer una cita de inspección de su vehículo"
+				lcNewText = "para el " & lcAppt
+				lcHTMLBody = Replace(lcHTMLBody, lcOldText, lcNewText)
 
 				lcHTMLBody = Replace(lcHTMLBody, "{#APPOINTMENT#}", fnc_getAppointmentInfo(pcTransid, pcDealerCode, lcAppt, bSpanishlead))
 
@@ -555,20 +555,20 @@ Module Utility
 
 				' The English closing sentence is split across two template fragments. The first
 				' is removed and the second is replaced with the confirmation text.
-				lcText2 = "** Take this appraisal to the"
-				lcHTMLBody = Replace(lcHTMLBody, lcText2, "")
+				lcOldText = "** Take this appraisal to the"
+				lcHTMLBody = Replace(lcHTMLBody, lcOldText, "")
 
-				lcText2 = "dealership to receive a firm offer for your trade. **"
-				lcText1 = "The dealership will contact you to confirm your appointment"
-				lcHTMLBody = Replace(lcHTMLBody, lcText2, lcText1)
+				lcOldText = "dealership to receive a firm offer for your trade. **"
+				lcNewText = "The dealership will contact you to confirm your appointment"
+				lcHTMLBody = Replace(lcHTMLBody, lcOldText, lcNewText)
 
-				lcText2 = "A sales person will"
-				lcText1 = " "
-				lcHTMLBody = Replace(lcHTMLBody, lcText2, lcText1)
+				lcOldText = "A sales person will"
+				lcNewText = " "
+				lcHTMLBody = Replace(lcHTMLBody, lcOldText, lcNewText)
 
-				lcText2 = "contact you to make an appointment"
-				lcText1 = " for " & lcAppt
-				lcHTMLBody = Replace(lcHTMLBody, lcText2, lcText1)
+				lcOldText = "contact you to make an appointment"
+				lcNewText = " for " & lcAppt
+				lcHTMLBody = Replace(lcHTMLBody, lcOldText, lcNewText)
 
 
 				lcHTMLBody = Replace(lcHTMLBody, "{#APPOINTMENT#}", fnc_getAppointmentInfo(pcTransid, pcDealerCode, lcAppt, bSpanishlead))
