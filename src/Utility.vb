@@ -39,7 +39,6 @@ Module Utility
                         pcOptionsList &= "</font></TD></TR>"
                     End If
                     str_Area_Old = str_Area
-                    str_Area = Trim(roOptionsRow.Item("Area").ToString)
 
                     'Use of the Description in the "Area" Column. 
                     pcOptionsList &= "<TR><TD width=5%></td><TD width=10% valign=top align=left><font face=""Arial Narrow"" size=2><b>"
@@ -115,7 +114,7 @@ Module Utility
 					If pcOptionsList = "" Then
 						pcOptionsList = CStr(IIf(bSpanishLead, "Ninguna ", "None "))
 					End If
-					pcOptionsList &= GetSpaces(1) & GetSpaces(1) & GetSpaces(1) & GetSpaces(1) & GetSpaces(1) & IIf(bSpanishLead, "(Variación de las opciones estándares)", "(Variance from standard options)")
+					pcOptionsList &= GetSpaces(5) & IIf(bSpanishLead, "(Variación de las opciones estándares)", "(Variance from standard options)")
 
 				End If
 			End If
@@ -230,7 +229,6 @@ Module Utility
 		Dim srdLinksInfo As DataSet = New DataSet
 		Dim srdHTMLTemplate As DataSet = New DataSet
 		Dim strHTMLTemplate As String
-		Dim rowLocal As DataRow
 
 		Try
 			lnReturnValue = ""
@@ -265,7 +263,6 @@ Module Utility
 			lnReturnValue = ""
 		Finally
 			srdLinksInfo = Nothing
-			rowLocal = Nothing
 		End Try
 
 		Return lnReturnValue
@@ -340,9 +337,6 @@ Module Utility
 						strURL = CStr(row.Item("URL" & int_Cont))
 						strHTML = Replace(strHTML, "{#URL" & int_Cont & "#}", strURL)
 						bol_PromoInserted = True
-						If int_Cont > int_DynamicURLs Then
-							Exit For
-						End If
 					Next int_Cont
 				Next row
 			ElseIf str_DealerID.StartsWith("3052") Then
@@ -354,9 +348,6 @@ Module Utility
 						strURL = CStr(row.Item("URL" & int_Cont))
 						strHTML = Replace(strHTML, "{#URL" & int_Cont & "#}", strURL)
 						bol_PromoInserted = True
-						If int_Cont > int_DynamicURLs Then
-							Exit For
-						End If
 					Next int_Cont
 				Next row
 			ElseIf str_DealerID.StartsWith("3053") Then
@@ -368,9 +359,6 @@ Module Utility
 						strURL = CStr(row.Item("URL" & int_Cont))
 						strHTML = Replace(strHTML, "{#URL" & int_Cont & "#}", strURL)
 						bol_PromoInserted = True
-						If int_Cont > int_DynamicURLs Then
-							Exit For
-						End If
 					Next int_Cont
 				Next row
 			End If
@@ -511,7 +499,7 @@ Module Utility
 			dteDate = CDate(srdTemplate.Tables(0).Rows(0).Item("selecteddate"))
 			' The long date comes from the thread culture. The Spanish replacements below assume
 			' it produced English day and month names.
-			lcAppt = dteDate.ToLongDateString.ToString & "  a las " & FormatDateTime(dteDate, DateFormat.LongTime)
+			lcAppt = dteDate.ToLongDateString & "  a las " & FormatDateTime(dteDate, DateFormat.LongTime)
 			If bSpanishlead Then
 				lcAppt = Replace(lcAppt, "Monday", "Lunes")
 				lcAppt = Replace(lcAppt, "Tuesday", "Martes")
@@ -551,7 +539,7 @@ Module Utility
 
 			Else
 				'English
-				lcAppt = dteDate.ToLongDateString.ToString & "  at " & FormatDateTime(dteDate, DateFormat.LongTime)
+				lcAppt = dteDate.ToLongDateString & "  at " & FormatDateTime(dteDate, DateFormat.LongTime)
 
 				' The English closing sentence is split across two template fragments. The first
 				' is removed and the second is replaced with the confirmation text.
