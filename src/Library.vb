@@ -1,4 +1,3 @@
-Imports System.Data.OleDb
 Imports System.Data.SqlClient
 
 Public Class Library
@@ -174,7 +173,7 @@ Public Class Library
             ' The passed setting replaces ServerConnection for this and later calls.
             Me.sSqlServerConnection = pConnectionString
 
-            'get the database conenction
+            'get the database connection
             bResult = OpenConnection(oConnection)
 
             'if there is a database connection then read the data
@@ -306,7 +305,7 @@ Public Class Library
             ' Set the Command settings so the command can
             ' be executed against the connection's database.
 
-            'get the database conenction
+            'get the database connection
             bResult = OpenConnection(oConnection)
 
             'if there is a database connection then read the data
